@@ -30,9 +30,7 @@ Public Class Module1Tests
 
     <Fact>
     Public Sub GetCmdDataTakesArgumentLessFirstNineCharacters()
-        Dim arg As String = "123456789OBR"
-        Dim frame As String = STX & arg & ETX & Hex(Module1.CalcSum(STX & arg & ETX)).PadLeft(2, "0"c) & vbCr
-        Assert.Equal("OBR", Module1.GetCmdData(frame))
+        Assert.Equal("OBR", Module1.GetCmdData(STX & "123456789OBR" & ETX & "3B" & vbCr))
     End Sub
 
     <Fact>
