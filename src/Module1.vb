@@ -275,6 +275,8 @@ Module Module1
                 Return False
             End Try
 
+        Else
+            Return False
         End If
 
         Return True

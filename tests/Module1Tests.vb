@@ -66,6 +66,19 @@ Public Class Module1Tests
         Assert.Equal(2, lines.Length)
         Assert.Matches("^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d\.\d{3} > \[STX\]OBR\[ETX\]$", lines(0))
         Assert.Matches("^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d\.\d{3} < RSP\[ETX\]$", lines(1))
+
+        ' A folder in the log's place keeps it from opening; a timer closes the error box.
+        File.Delete("Comm.log")
+        Directory.CreateDirectory("Comm.log")
+        Dim closer As New System.Windows.Forms.Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub() System.Windows.Forms.Application.OpenForms(0).Close()
+        closer.Start()
+        Try
+            Assert.False(Module1.WriteCommLog("OBR", False))
+        Finally
+            closer.Dispose()
+            Directory.Delete("Comm.log")
+        End Try
     End Sub
 
 End Class
