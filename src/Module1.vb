@@ -106,7 +106,7 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' 求信データ取得処理
+    ''' 受信データ取得処理
     ''' </summary>
     ''' <param name="strCmd">コマンド文字列</param>
     ''' <returns>コマンドデータ</returns>
